@@ -23,6 +23,8 @@ Friend NotInheritable Class RunningProgram
     Public Sub New()
         Dim start As New ProcessStartInfo("script", "-qec ""mono MelbeTecMelbeTec.exe"" /dev/null") With {
             .WorkingDirectory = Folder, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        ' Mono's console needs a terminal type that reads keys, whatever the caller's is.
+        start.EnvironmentVariables("TERM") = "xterm"
         _process = Process.Start(start)
         AddHandler _process.OutputDataReceived, Sub(sender, e)
                                                     SyncLock _output
