@@ -36,7 +36,7 @@ Public Class TerminalCallback
                 ' Reads at most three times. A marker counts only if it is found at index 1 or
                 ' later.
                 Do While hReply.IndexOf("PS_CON_RESP:") < 1 And RESPnum < 3
-                    stream.Read(response, 0, ACTIVETCPCLIENT.ReceiveBufferSize)
+                    stream.Read(response, 0, response.Length)
                     hReply = System.Text.Encoding.ASCII.GetString(response)    'translate the response buffer into a string
                     RESPnum = RESPnum + 1
                 Loop
@@ -78,7 +78,7 @@ Public Class TerminalCallback
     End Function
 
     Public Overrides Sub ReceivePrintRequest(ByVal request As Service.PrintIn)
-        Console.WriteLine("Writing print request to " & IO.Directory.GetCurrentDirectory() & "..\PSConnect\Logs\receipt.txt")
+        Console.WriteLine("Writing print request to " & IO.Directory.GetCurrentDirectory() & "\..\PSConnect\Logs\receipt.txt")
         ' Relative to the current directory. AppendText needs the folder to exist, and creating
         ' one that already exists does nothing.
         System.IO.Directory.CreateDirectory("..\PSConnect\Logs\")
@@ -103,7 +103,7 @@ Public Class TerminalCallback
 
         If ACTIVECBSTATUS = True Then
             Dim stream As NetworkStream = ACTIVETCPCLIENT.GetStream()
-            Dim printMessage As Byte() = System.Text.Encoding.ASCII.GetBytes("PRINT/DIR:" & IO.Directory.GetCurrentDirectory() & "\PSConnect\Logs\" & vbCrLf)
+            Dim printMessage As Byte() = System.Text.Encoding.ASCII.GetBytes("PRINT/DIR:" & IO.Directory.GetCurrentDirectory() & "\..\PSConnect\Logs\" & vbCrLf)
             stream.Write(printMessage, 0, printMessage.Length)
             Threading.Thread.Sleep(10)
         End If

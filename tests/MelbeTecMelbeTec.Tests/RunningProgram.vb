@@ -68,6 +68,15 @@ Friend NotInheritable Class RunningProgram
         Return _reader.ReadLine()
     End Function
 
+    ''' <summary>Connects as the till on the TillPort setting; a reader of its lines is handed back too.</summary>
+    Public Shared Function ConnectTill(ByRef lines As StreamReader) As TcpClient
+        Dim till As New TcpClient("127.0.0.1", CInt(Setting("TillPort"))) With {.ReceiveTimeout = 20000}
+        lines = New StreamReader(till.GetStream(), Encoding.ASCII)
+        ' The program takes the till on in the background.
+        Threading.Thread.Sleep(500)
+        Return till
+    End Function
+
     ''' <summary>Presses a key, as the program asks, and waits for it to exit.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         If _terminal IsNot Nothing Then _terminal.Close()
