@@ -33,19 +33,18 @@ Public Class TerminalCallback
             Dim response As [Byte]() = New [Byte](10024) {}
             Try
                 RESPnum = 0
-                ' Reads at most three times. A marker counts only if it is found at index 1 or
-                ' later.
-                Do While hReply.IndexOf("PS_CON_RESP:") < 1 And RESPnum < 3
+                ' Reads at most three times, until the marker is found.
+                Do While hReply.IndexOf("PS_CON_RESP:") < 0 And RESPnum < 3
                     stream.Read(response, 0, response.Length)
                     hReply = System.Text.Encoding.ASCII.GetString(response)    'translate the response buffer into a string
                     RESPnum = RESPnum + 1
                 Loop
                 ' "PS_CON_RESP:0" accepts and "PS_CON_RESP:1" cancels. Anything else, including no
                 ' marker after three reads, gives NotAccepted.
-                If hReply.IndexOf("PS_CON_RESP:0") > 0 Then
+                If hReply.IndexOf("PS_CON_RESP:0") >= 0 Then
                     SignatureResponse = Service.SignatureState.Accepted
                     request = System.Text.Encoding.ASCII.GetBytes("INFO/Signature Confirmed" & vbCrLf)
-                ElseIf hReply.IndexOf("PS_CON_RESP:1") > 0 Then
+                ElseIf hReply.IndexOf("PS_CON_RESP:1") >= 0 Then
                     SignatureResponse = Service.SignatureState.Cancelled
                     request = System.Text.Encoding.ASCII.GetBytes("INFO/Signature Rejected" & vbCrLf)
                 Else

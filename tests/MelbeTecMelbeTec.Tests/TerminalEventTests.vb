@@ -7,7 +7,7 @@ Imports Xunit
 Public Class TerminalEventTests
 
     <Theory>
-    <InlineData("xPS_CON_RESP:0", "Accepted", "INFO/Signature Confirmed")>
+    <InlineData("PS_CON_RESP:0", "Accepted", "INFO/Signature Confirmed")>
     <InlineData("xPS_CON_RESP:1", "Cancelled", "INFO/Signature Rejected")>
     <InlineData("xNO ANSWER", "NotAccepted", "INFO/Signature Not Accepted")>
     Public Sub VerifiesASignatureWithTheTill(answer As String, state As String, info As String)
