@@ -1,23 +1,19 @@
 Imports PS.Terminal.Link.Bridge
 
 Public Class RemoteSettleSample
-    Public Sub New()
-
-    End Sub
-
     Public Sub Run()
         Dim ecrService = PS_Terminal_Link_RemoteSettleBridge.Instance
 
         ' The callback is attached before subscribing, so it is in place for the first request.
         SetCallback(ecrService)
 
-        Console.WriteLine(("Executing Subscribe."))
+        Console.WriteLine("Executing Subscribe.")
 
         Dim s As DateTime = DateTime.Now
         Subscribe(ecrService)
-        Console.WriteLine(("That took " + DateTime.Now.Subtract(s).ToString()))
+        Console.WriteLine("That took " + DateTime.Now.Subtract(s).ToString())
 
-        Console.WriteLine(("The client has started, Please initiate requests from the TestHarness or a Terminal."))
+        Console.WriteLine("The client has started, Please initiate requests from the TestHarness or a Terminal.")
         Console.WriteLine("Press any key to Unsubscribe and exit.")
 
         ' Blocks here while the callback handles requests, until a key is pressed.
