@@ -97,9 +97,8 @@ Public Class RemoteSettleTerminalCallback
     ''' </summary>
     ''' <param name="outcome">Transaction Outcome</param>
     Public Overrides Sub RemoteStationOutcome(outcome As RemoteSettleTerminalService.TransactionFinalize)
-        Dim i As Integer
         Console.WriteLine("RemoteStationOutcome requested")
-        Console.WriteLine("AuthCode: " & Convert.ToString(outcome.AuthCode))
+        Console.WriteLine("AuthCode: " & outcome.AuthCode)
         Console.WriteLine("Currency: " & outcome.Currency.ToString())
         Console.WriteLine("GratuityAmount: " & outcome.GratuityAmount.ToString())
         Console.WriteLine("InputType: " & outcome.InputType.ToString())
@@ -121,7 +120,7 @@ Public Class RemoteSettleTerminalCallback
         ' Each part of a split bill is printed and numbered from 1. A Nothing array prints no
         ' parts.
         If outcome.IsSplitBill = True Then
-            If (Not (outcome.SplitBillTransactions Is Nothing)) Then
+            If outcome.SplitBillTransactions IsNot Nothing Then
                 For i = 0 To outcome.SplitBillTransactions.Length - 1
                     Dim tran = outcome.SplitBillTransactions(i)
                     Console.WriteLine(String.Format("Split Bill Transaction {0}: ", i + 1))
@@ -138,7 +137,6 @@ Public Class RemoteSettleTerminalCallback
     ''' </summary>
     ''' <param name="eodReport">EODRecord</param>
     Public Overrides Sub RemoteStationEOD(eodReport As RemoteSettleTerminalService.EODReport)
-        Dim index1 As Integer
         Console.WriteLine("RemoteStationEOD received")
 
         ' An invalid report is ignored entirely.
@@ -150,16 +148,16 @@ Public Class RemoteSettleTerminalCallback
 
             ' When the report is valid, IssuerTotals and Transactions must not be Nothing, since
             ' reading Length on Nothing throws.
-            For index1 = 0 To eodReport.IssuerTotals.Length - 1
-                Dim total As RemoteSettleTerminalService.GrandTotal = eodReport.IssuerTotals(index1)
+            For issuerIndex = 0 To eodReport.IssuerTotals.Length - 1
+                Dim total As RemoteSettleTerminalService.GrandTotal = eodReport.IssuerTotals(issuerIndex)
                 Console.WriteLine(vbCrLf & "CardScheme (Issuer)= " & total.CardScheme)
                 Console.WriteLine("Refunds Total = " & total.Refunds.ToString)
                 Console.WriteLine("Sales Total = " & total.Sales.ToString)
                 Console.WriteLine("Total = " & total.Total.ToString)
             Next
 
-            For index2 = 0 To eodReport.Transactions.Length - 1
-                Dim summary As RemoteSettleTerminalService.TransactionSummary = eodReport.Transactions(index2)
+            For transactionIndex = 0 To eodReport.Transactions.Length - 1
+                Dim summary As RemoteSettleTerminalService.TransactionSummary = eodReport.Transactions(transactionIndex)
                 Console.WriteLine(vbCrLf & "Transaction Number= " & summary.TransactionNumber)
                 Console.WriteLine("Transaction Outcome = " & summary.TransactionOutcome.ToString)
                 Console.WriteLine("Transaction Amount = " & summary.TransactionAmount.ToString)
